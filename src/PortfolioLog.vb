@@ -75,7 +75,10 @@ Public Class PortfolioLog
     Public Sub InitializeBar(ByVal BarID As Integer, ByVal BarDate As DateTime)
         ' Symbols of the finishing bar are flushed before the bar ID and date change, because
         ' WriteSymbolLog stamps rows with the current mBarID and mBarDate.
-        If mSymbol <> "" Then WriteSymbolLog() ' change symbol to last log object
+        If mSymbol <> "" Then
+            InitializeSymbol("", 0, 0, 0, 0) ' store the last symbol of the bar
+            WriteSymbolLog()
+        End If
         mBarID = BarID
         mBarDate = BarDate
     End Sub
@@ -101,11 +104,12 @@ Public Class PortfolioLog
             sd.mBarHigh = mBarHigh
             sd.mBarLow = mBarLow
             sd.mBarClose = mBarClose
-            sd.HasAction = False
+            sd.HasAction = (mActionID >= 0)
             sd.VariableValues = CType(VariableValues.Clone, String())
             sd.VariableCount = VariableCount
             barSymbolList.Add(sd)
-
+            ' A pending action belongs to the symbol being left, so its row is written now.
+            If mActionID >= 0 Then WriteActionLog()
         End If
         mSymbol = Symbol
         mBarOpen = dOpen
@@ -169,6 +173,7 @@ Public Class PortfolioLog
     ''' variables are only ever appended.
     ''' </summary>
     Public Sub FinalizeLog()
+        InitializeBar(mBarID, mBarDate) ' writes the last bar's rows
         Dim iFileHandle As Integer
         iFileHandle = FreeFile()
         FileOpen(iFileHandle, mActionlogFileName, OpenMode.Output)
