@@ -24,7 +24,7 @@ Module TestFolders
     End Function
 
     Function NewTempFolder() As String
-        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())).FullName
+        Return Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "pmError.Tests", Guid.NewGuid().ToString())).FullName
     End Function
 
     ''' <summary>The single file that a log named with its start time wrote.</summary>
