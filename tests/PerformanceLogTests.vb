@@ -10,7 +10,10 @@ Public Class PerformanceLogTests
         End Get
     End Property
 
-    Private Shared Function LogLines(ByVal folder As String) As String()
+    ''' <summary>Runs the callback with these settings and a new PerformanceLogPath; gives the log's lines.</summary>
+    Private Shared Function LogLinesOf(ByVal callback As CrossAppDomainDelegate, ByVal performanceLog As String, ByVal levels As String) As String()
+        Dim folder As String = NewTempFolder()
+        RunWithAppSettings(callback, "PerformanceLog", performanceLog, "PerformanceLogLevel", levels, "PerformanceLogPath", folder)
         Return File.ReadAllLines(Path.Combine(folder, "pmPerformance.log"))
     End Function
 
@@ -24,10 +27,7 @@ Public Class PerformanceLogTests
 
     <Fact>
     Public Sub LogsOneOffLinesAndSummarizesEnabledLevels()
-        Dim folder As String = NewTempFolder()
-        RunWithAppSettings(AddressOf TimeOneSegment, "PerformanceLog", "1", "PerformanceLogLevel", "3", "PerformanceLogPath", folder)
-
-        Dim lines() As String = LogLines(folder)
+        Dim lines() As String = LogLinesOf(AddressOf TimeOneSegment, "1", "3")
         Assert.Equal(4, lines.Length)
         Assert.Matches("^3\t\d+\t2\) Segment$", lines(0))
         Assert.Equal("ProcessBar" & vbTab & "Item" & vbTab & "Total Time" & vbTab & "Count" & vbTab & "Average Time", lines(1))
@@ -47,9 +47,8 @@ Public Class PerformanceLogTests
 
     <Fact>
     Public Sub StaysOffUnlessConfiguredOrSwitchedOn()
-        Dim folder As String = NewTempFolder()
-        RunWithAppSettings(AddressOf SummarizeOffThenSwitchedOn, "PerformanceLog", "0", "PerformanceLogLevel", "-1", "PerformanceLogPath", folder)
-        Assert.Equal({"GenerateSignalsForBar" & vbTab & "Item" & vbTab & "Total Time" & vbTab & "Count" & vbTab & "Average Time", ""}, LogLines(folder))
+        Assert.Equal({"GenerateSignalsForBar" & vbTab & "Item" & vbTab & "Total Time" & vbTab & "Count" & vbTab & "Average Time", ""},
+                     LogLinesOf(AddressOf SummarizeOffThenSwitchedOn, "0", "-1"))
     End Sub
 
     Private Shared Sub SummarizeConfiguredLevels()
@@ -58,9 +57,7 @@ Public Class PerformanceLogTests
 
     <Fact>
     Public Sub MinusOneEnablesEveryLevel()
-        Dim folder As String = NewTempFolder()
-        RunWithAppSettings(AddressOf SummarizeConfiguredLevels, "PerformanceLog", "1", "PerformanceLogLevel", "2,-1", "PerformanceLogPath", folder)
-        Assert.Equal([Enum].GetNames(GetType(PerformanceLog.PERF_LOG_LEVEL)), LogLines(folder).Where(Function(l) l <> "").Select(Function(l) l.Split(vbTab(0))(0)))
+        Assert.Equal([Enum].GetNames(GetType(PerformanceLog.PERF_LOG_LEVEL)), LogLinesOf(AddressOf SummarizeConfiguredLevels, "1", "2,-1").Where(Function(l) l <> "").Select(Function(l) l.Split(vbTab(0))(0)))
     End Sub
 
 End Class
