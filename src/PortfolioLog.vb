@@ -84,10 +84,12 @@ Public Class PortfolioLog
     End Sub
 
     Public Sub InitializeSystemGroup(ByVal sysGrpID As Integer)
+        If mSymbol <> "" Then InitializeSymbol("", 0, 0, 0, 0) ' store the group's last symbol
         mSysGrpID = sysGrpID
     End Sub
 
     Public Sub InitializeStrategy(ByVal StratInstID As Integer)
+        If mSymbol <> "" Then InitializeSymbol("", 0, 0, 0, 0) ' store the strategy's last symbol
         mStratInstID = StratInstID
     End Sub
 
@@ -180,7 +182,7 @@ Public Class PortfolioLog
         Dim sMessage As String
         sMessage = GetHeaderLine()
         PrintLine(iFileHandle, sMessage)
-        PrintLine(iFileHandle, sLog.ToString)
+        Print(iFileHandle, sLog.ToString) ' each row already ends with vbCrLf
         FileClose(iFileHandle)
     End Sub
 

@@ -70,8 +70,8 @@ Public Class RankingLog
             VariableValues(sSymbol).Item(VName) = vVal
         Else
             VariableValues(sSymbol).Add(VName, vVal)
-            ' VariableNames is the union over all symbols, in first-seen order. It drives only the
-            ' header.
+            ' VariableNames is the union over all symbols, in first-seen order. It drives the header
+            ' and the order of the values in each row.
             If Not VariableNames.Contains(VName) Then
                 VariableNames.Add(VName)
             End If
@@ -140,10 +140,12 @@ Public Class RankingLog
         sVariablesValues &= vbTab
 
         If VariableValues.ContainsKey(mSymbol) Then
-            ' Values follow this symbol's own insertion order, not VariableNames. Columns line up
-            ' with the header only when every symbol sets the same variables in the same order.
-            For Each vvals As KeyValuePair(Of String, String) In VariableValues(mSymbol)
-                sVariablesValues &= vbTab & vvals.Value
+            ' Values follow VariableNames, as the header does. A variable this symbol never set
+            ' leaves its column empty.
+            For Each name As String In VariableNames
+                Dim sValue As String = Nothing
+                VariableValues(mSymbol).TryGetValue(name, sValue)
+                sVariablesValues &= vbTab & sValue
             Next
         End If
 

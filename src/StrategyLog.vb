@@ -356,7 +356,7 @@ Public Class StrategyLog
             FileOpen(nFraNum, mStrategyLogFileName, OpenMode.Append, OpenAccess.Default, OpenShare.Default)
         End If
 
-        PrintLine(nFraNum, msLog.ToString)
+        Print(nFraNum, msLog.ToString) ' each record already ends with vbCrLf
         FileClose(nFraNum)
 
         ' The buffer is replaced after each write so no record reaches the file twice.

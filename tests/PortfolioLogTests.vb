@@ -22,6 +22,9 @@ Public Class PortfolioLogTests
             log.InitializeSymbol("BBB", 20, 22, 19, 20 + bar)
             log.SetVariableValue("Avg", "b" & bar)
         Next
+        log.InitializeSystemGroup(5)
+        log.InitializeStrategy(6)
+        log.InitializeSymbol("CCC", 30, 32, 29, 31)
         log.FinalizeLog()
 
         Dim t As String = vbTab
@@ -30,7 +33,7 @@ Public Class PortfolioLogTests
                       "1" & t & "01/03/2026 04:00:00 PM" & t & "1" & t & "2" & t & "BBB" & t & "20" & t & "22" & t & "19" & t & "21" & t & t & t & t & t & "b1",
                       "2" & t & "02/03/2026 04:00:00 PM" & t & "1" & t & "2" & t & "AAA" & t & "10" & t & "12" & t & "9" & t & "12" & t & t & t & t & t & "a2",
                       "2" & t & "02/03/2026 04:00:00 PM" & t & "1" & t & "2" & t & "BBB" & t & "20" & t & "22" & t & "19" & t & "22" & t & t & t & t & t & "b2",
-                      ""},
+                      "2" & t & "02/03/2026 04:00:00 PM" & t & "5" & t & "6" & t & "CCC" & t & "30" & t & "32" & t & "29" & t & "31" & t & t & t & t & t & "b2"},
                      File.ReadAllLines(OnlyFile(debug, "portfolioLog-11-*.txt")))
     End Sub
 

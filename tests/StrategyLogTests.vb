@@ -65,7 +65,7 @@ Public Class StrategyLogTests
             log.InitializeSymbol("AAA", bar, bar, bar, bar)
         Next
         Dim csv() As String = File.ReadAllLines(Path.Combine(LogFolder("Flush", 4), "PMLog.1.1.csv"))
-        Assert.Equal(102, csv.Length)
+        Assert.Equal(101, csv.Length)
         Assert.StartsWith("100,", csv(100))
     End Sub
 
